@@ -25,6 +25,9 @@ Imports HLP = TORTERIOObjectProperties_BASE.helper_class_OPModules
 Partial Public Class ObjectProperties2_LTG
     Inherits ObjectPropertiesBase
 
+    Private _POE_TempData_DesignTempMax, _POE_TempData_OperatingTempMin, _POE_TempData_OperatingTempNorm, _POE_TempData_OperatingTempMax, _POE_PressureData_DesignPressureMin, _POE_PressureData_DesignPressureMax, _POE_PressureData_OperatingPressureMin, _POE_PressureData_OperatingPressureNorm, _POE_PressureData_OperatingPressureMax, _POE_Div3_BaseMaterial, _POE_Div3_StressCat, _POE_Div3_StressSystemNumber, _POE_TestingParam_Medium, _POE_TestingParam_PWHT, _POE_Div4_FluidGroup, _POE_Classification_DGVOCat, _POE_Classification_ModuleOrInspect, _POE_Div5_IsoDwgNo, _POE_Div5_Remarks, _POE_Div5_PressureTestSystem, _POE_Div5_IsblOsbl As String
+    Private _POE_Div3_CorrAllowed, _POE_TestingParam_Pressure, _POE_TestingParam_NDT, _POE_Div4_SizeMDesignPressure As Nullable(Of Double)
+
 #Region "Design max [°C]"
 
     ''' <summary>

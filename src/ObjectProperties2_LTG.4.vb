@@ -8,7 +8,7 @@ Imports OfficeOpenXml
 Imports System.Runtime.InteropServices.Marshal
 
 Partial Public Class ObjectProperties2_LTG
-    Inherits TORTERIO.TalriVan.ObjectPropertiesBase
+    Inherits TORTERIO.TORTERIOObjectProperties_BASE.ObjectPropertiesBase
 
 #Region "Properties"
 

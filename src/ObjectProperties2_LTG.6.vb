@@ -2,7 +2,7 @@ Imports Autodesk.AutoCAD.ApplicationServices
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.Geometry
 Imports TORTERIO.TORTERIOTools
-Imports TORTERIO.TalriVan.ObjectPropertiesBase
+Imports TORTERIO.TORTERIOObjectProperties_BASE.ObjectPropertiesBase
 Imports OfficeOpenXml
 Imports System.ComponentModel
 Imports System.Reflection
