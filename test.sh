@@ -5,7 +5,7 @@ cd "$(dirname "$0")"
 dotnet build tests/TalriVan.Tests.vbproj -nologo -v q
 runner="$HOME/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 set +e
-xvfb-run -a mono "$runner" tests/bin/Debug/net48/TalriVan.Tests.dll -noappdomain -parallel none "$@" | tee /tmp/talrivan-tests.log
+xvfb-run -a mono --debug "$runner" tests/bin/Debug/net48/TalriVan.Tests.dll -noappdomain -parallel none "$@" | tee /tmp/talrivan-tests.log
 rc=${PIPESTATUS[0]}
 set -e
 summary=$(grep -E "Total: [0-9]+, Errors: [0-9]+, Failed: [0-9]+" /tmp/talrivan-tests.log | tail -1)

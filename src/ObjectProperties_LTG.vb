@@ -833,10 +833,10 @@ Public Class ObjectProperties_LTG
                 Dim dnInches As String = TORTERIO_StringPart(DN, 0, """").Trim.Replace("-", " ")
                 If (dnInches.Contains(" ")) Then
                     Dim SplDN As String() = Split(dnInches, " ")
-                    ' Only the first character is read as the whole inches. If the part before the
+                    ' The part before the space is read as the whole inches. If the part before the
                     ' quote is 1-1/2, the dash becomes a space, giving 2.54 for the 1 plus 0.5 ×
-                    ' 2.54 = 1.27 for the fraction, 3.81 in total.
-                    retVal = Val(dnInches.Chars(0)) * 2.54
+                    ' 2.54 = 1.27 for the fraction, 3.81 in total; 10-1/2 gives 26.67.
+                    retVal = Val(SplDN(0)) * 2.54
                     Dim ZählerNennerStr As String = Mid(dnInches, dnInches.IndexOf(" ") + 1).Trim
                     If ZählerNennerStr.Contains("/") Then
                         Dim sp2 As String() = Split(ZählerNennerStr, "/")
