@@ -349,8 +349,9 @@ Namespace TORTERIO.TORTERIOTools
         Private Shared ReadOnly pMessages As New List(Of Message)
         Private Shared pLastId As Long = 0
 
+        ''' <summary>A filter takes messages of its own type and of the types after it (All takes every one).</summary>
         Private Shared Function fits(m As Message, filter As MsgTypes) As Boolean
-            Return filter = MsgTypes.All OrElse m.Type = MsgTypes.All OrElse m.Type = filter
+            Return m.Type = MsgTypes.All OrElse m.Type >= filter
         End Function
 
         Public Shared Sub MessageAdd(text As String, source As String, Optional ex As System.Exception = Nothing, Optional type As MsgTypes = MsgTypes.Default, Optional showAtOnce As Boolean = False, Optional tag As Object = Nothing)
@@ -367,7 +368,7 @@ Namespace TORTERIO.TORTERIOTools
             MessageAdd(text, "", Nothing, type)
         End Sub
 
-        ''' <summary>The id of the newest message of that type (0 when there is none).</summary>
+        ''' <summary>The id of the newest message that the type takes (0 when there is none).</summary>
         Public Shared Function MessagesLastID(Optional type As MsgTypes = MsgTypes.All) As Long
             Dim last = pMessages.LastOrDefault(Function(m) fits(m, type))
             Return If(last Is Nothing, 0, last.Id)
@@ -378,7 +379,7 @@ Namespace TORTERIO.TORTERIOTools
             Return pLastId > sinceId
         End Function
 
-        ''' <summary>Prints the messages of that type added after that id on the command line.</summary>
+        ''' <summary>Prints the messages that the type takes, added after that id, on the command line.</summary>
         Public Shared Sub MessagesShow(sinceId As Long, Optional type As MsgTypes = MsgTypes.All, Optional owner As Object = Nothing, Optional asDialog As Boolean = False, Optional clearShown As Boolean = False)
             For Each m In pMessages.Where(Function(x) x.Id > sinceId AndAlso fits(x, type))
                 Console.WriteLine(m.Text & If(m.Ex Is Nothing, "", " (" & m.Ex.Message & ")"))
