@@ -30,10 +30,15 @@ Public Class Session
     End Class
     Public ReadOnly Folder As String = IO.Path.Combine(IO.Path.GetTempPath, "talrivan-" & Guid.NewGuid.ToString("N"))
 
-    Public Sub New(Optional input As String = "")
+    Public Sub New()
         Program.OpenDrawing(IO.Path.Combine(Folder, "Plant.dwg"))
         Console.SetOut(New Tee(pOldOut, pOut))
-        Console.SetIn(New IO.StringReader(input))
+        Console.SetIn(New IO.StringReader(""))
+    End Sub
+
+    ''' <summary>The lines that the next prompts read.</summary>
+    Public Sub Answers(ParamArray lines As String())
+        Console.SetIn(New IO.StringReader(String.Join(vbLf, lines) & vbLf))
     End Sub
 
     ''' <summary>Runs a host command and gives what it printed.</summary>
