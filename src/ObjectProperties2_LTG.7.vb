@@ -544,7 +544,7 @@ Partial Public Class ObjectProperties2_LTG
             End If
         End Try
 
-        If tSafeMessageCheck > TORTERIOTools.TORTERIOMessaging.MessagesLastID(TORTERIOTools.TORTERIOMessaging.MsgTypes.Exception) Then
+        If tSafeMessageCheck < TORTERIOTools.TORTERIOMessaging.MessagesLastID(TORTERIOTools.TORTERIOMessaging.MsgTypes.Exception) Then
             TORTERIOTools.TORTERIOMessaging.MessagesShow(tSafeMessageCheck, TORTERIOTools.TORTERIOMessaging.MsgTypes.Exception, Nothing, False, False)
         End If
     End Sub
