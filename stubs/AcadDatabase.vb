@@ -67,13 +67,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     Public Enum OpenMode
         ForRead = 0
         ForWrite = 1
-        ForNotify = 2
     End Enum
 
     Public Enum LineWeight
         ByLayer = -1
-        ByBlock = -2
-        ByLineWeightDefault = -3
     End Enum
 
     Public Structure Handle
@@ -200,9 +197,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Sub Add(value As TypedValue)
             pValues.Add(value)
         End Sub
-        Public Function AsArray() As TypedValue()
-            Return pValues.ToArray
-        End Function
         Public Function GetEnumerator() As IEnumerator(Of TypedValue) Implements IEnumerable(Of TypedValue).GetEnumerator
             Return pValues.GetEnumerator
         End Function

@@ -9,12 +9,6 @@ Public Class InstrumentListTests
                             {"InstrumentList", "D8", "poe_range"}, {"InstrumentList", "E8", "Remark"})
     End Function
 
-    Private Shared Sub Run(s As Session, command As String, file As String)
-        Dim answers As New DialogAnswers(DialogAnswers.File(file))
-        s.Run(command)
-        answers.Dispose()
-    End Sub
-
     ''' <summary>A line and two instruments linked to it by LineAtt_to_BlockAtt; gives line, TI, PI.</summary>
     Private Shared Function Drawing(s As Session) As String()
         Dim h As String() = {s.Add("LINE 0,0 1000,0 PIPE"), s.Add("INSERT POE_52_TI 10,0 POE_FUNCTION=TI;POE_NUMBER=101;POE_RANGE=0-100"),
@@ -30,7 +24,7 @@ Public Class InstrumentListTests
         Using s As New Session
             Dim h As String() = Drawing(s)
             Dim file As String = Workbook(s)
-            Run(s, "OPRUN ObjectProperties2_LTG InstrumentListXLS_DwgToXlsx", file)
+            s.RunChoosing("OPRUN ObjectProperties2_LTG InstrumentListXLS_DwgToXlsx", file)
             Assert.Contains("Excel export finished successfully.", s.Output)
             Dim rows = ReadRows(file, "InstrumentList", 10, 45)
             Assert.Equal({"TI|101|W-10-A-001|0-100||" & Program.Doc.Name & "|&h" & h(1), "PI|102|W-10-A-001|0-16||" & Program.Doc.Name & "|&h" & h(2)},
@@ -45,7 +39,7 @@ Public Class InstrumentListTests
             s.Add("INSERT POE_52_FI 30,0 POE_FUNCTION=FI;POE_NUMBER=103;POE_SOURCELINE_HANDLE=&h999")
             s.Add("INSERT POE_52_LI 40,0 POE_FUNCTION=LI;POE_NUMBER=104")
             Dim file As String = Workbook(s)
-            Run(s, "OPRUN ObjectProperties2_LTG InstrumentListXLS_DwgToXlsx", file)
+            s.RunChoosing("OPRUN ObjectProperties2_LTG InstrumentListXLS_DwgToXlsx", file)
             Assert.Contains("No attribute for handle to pipe in block 'POE_52_LI'", s.Output)
             Assert.Equal({"101", "102"}, ReadRows(file, "InstrumentList", 10, 2).Select(Function(r) r(1)))
         End Using
@@ -56,9 +50,9 @@ Public Class InstrumentListTests
         Using s As New Session
             Dim h As String() = Drawing(s)
             Dim file As String = Workbook(s)
-            Run(s, "OPRUN ObjectProperties2_LTG InstrumentListXLS_DwgToXlsx", file)
+            s.RunChoosing("OPRUN ObjectProperties2_LTG InstrumentListXLS_DwgToXlsx", file)
             MakeWorkbook(file, {"InstrumentList", "D10", "0-200"}, {"InstrumentList", "E10", "moved"}, {"InstrumentList", "C10", "X-1-A-1"})
-            Run(s, "OPRUN ObjectProperties2_LTG InstrumentListXLS_XlsxToDwg", file)
+            s.RunChoosing("OPRUN ObjectProperties2_LTG InstrumentListXLS_XlsxToDwg", file)
             Assert.Equal({"0-200", "101", "0-16"}, {s.Attribute(h(1), "POE_RANGE"), s.Attribute(h(1), "POE_NUMBER"), s.Attribute(h(2), "POE_RANGE")})
             ' Headings that are no attribute tag of the block change nothing.
             Assert.Equal({"", "", 4}, {s.Attribute(h(1), "Remark"), s.Attribute(h(1), "Line-ID"), CType(s.Obj(h(1)), BlockReference).AttributeCollection.Count})
@@ -72,7 +66,7 @@ Public Class InstrumentListTests
             Dim file As String = MakeWorkbook(IO.Path.Combine(s.Folder, "other.xlsx"), {"InstrumentList", "C8", "Line"}, {"InstrumentList", "D8", "POE_RANGE"},
                                               {"InstrumentList", "D10", "0-1"}, {"InstrumentList", "AS10", "&h" & h(1)})
             Dim before As Byte() = IO.File.ReadAllBytes(file)
-            Run(s, "OPRUN ObjectProperties2_LTG " & functionName, file)
+            s.RunChoosing("OPRUN ObjectProperties2_LTG " & functionName, file)
             Assert.Contains("Excel file content does not match.", s.Output)
             Assert.Equal(before, IO.File.ReadAllBytes(file))
             Assert.Equal("0-100", s.Attribute(h(1), "POE_RANGE"))

@@ -15,12 +15,6 @@ Public Class LineListTests
         Return MakeWorkbook(IO.Path.Combine(s.Folder, "linelist.xlsx"), cells.ToArray)
     End Function
 
-    Private Shared Sub Run(s As Session, command As String, file As String)
-        Dim answers As New DialogAnswers(DialogAnswers.File(file))
-        s.Run(command)
-        answers.Dispose()
-    End Sub
-
     ''' <summary>Two objects of line W-10-A-001 and one of S-20-B-002; gives the handles.</summary>
     Private Shared Function Drawing(s As Session, moduleName As String) As String()
         Dim h As String() = {s.Add("LINE 0,0 1000,0 PIPE"), s.Add("LINE 0,0 0,500 PIPE2"), s.Add("LINE 0,0 9,9 PIPE")}
@@ -36,7 +30,7 @@ Public Class LineListTests
         Using s As New Session
             Dim h As String() = Drawing(s, "ObjectProperties2_LTG")
             Dim file As String = LineList(s, "POE_LINE_LIST")
-            Run(s, "OPRUN ObjectProperties2_LTG LineListXLS_DwgToXlsx", file)
+            s.RunChoosing("OPRUN ObjectProperties2_LTG LineListXLS_DwgToXlsx", file)
             Assert.Contains("Excel export finished successfully.", s.Output)
             Dim rows = ReadRows(file, "POE_LINE_LIST", 13, 52)
             Assert.Equal(2, rows.Count)
@@ -54,7 +48,7 @@ Public Class LineListTests
         Using s As New Session
             Dim h As String() = Drawing(s, "ObjectProperties_LTG")
             Dim file As String = LineList(s, "Lines")
-            Run(s, "OPRUN ObjectProperties_LTG LineListXLS_DwgToXlsx", file)
+            s.RunChoosing("OPRUN ObjectProperties_LTG LineListXLS_DwgToXlsx", file)
             Dim rows = ReadRows(file, 1, 13, 47)
             Assert.Equal(2, rows.Count)
             Assert.Equal({"100", "W", "10", "A", "001", "A1", "H", "50", "P1/P2", "P-101", "T-1"}, rows(1).Take(11))
@@ -70,7 +64,7 @@ Public Class LineListTests
                 {"POE_LINE_LIST", "A13", "150"}, {"POE_LINE_LIST", "B13", "w"}, {"POE_LINE_LIST", "C13", "10"}, {"POE_LINE_LIST", "D13", "a"}, {"POE_LINE_LIST", "E13", "001"},
                 {"POE_LINE_LIST", "J13", "P-200"}, {"POE_LINE_LIST", "O13", "1,5"}, {"POE_LINE_LIST", "W13", "150"}, {"POE_LINE_LIST", "AB13", "16"}, {"POE_LINE_LIST", "AG13", "checked"},
                 {"POE_LINE_LIST", "B14", "X"}, {"POE_LINE_LIST", "C14", "1"}, {"POE_LINE_LIST", "D14", "A"}, {"POE_LINE_LIST", "E14", "9"})
-            Run(s, "OPRUN ObjectProperties2_LTG LineListXLS_XlsxToDwg", file)
+            s.RunChoosing("OPRUN ObjectProperties2_LTG LineListXLS_XlsxToDwg", file)
             Assert.Contains("Excel import finished successfully.", s.Output)
             For Each handle In {h(0), h(1)}
                 Dim d = s.Data(Of ObjectProperties2_LTG)(handle)
@@ -90,9 +84,9 @@ Public Class LineListTests
         Using s As New Session
             Dim h As String() = Drawing(s, "ObjectProperties_LTG")
             Dim file As String = LineList(s, "Lines")
-            Run(s, "OPRUN ObjectProperties_LTG LineListXLS_DwgToXlsx", file)
+            s.RunChoosing("OPRUN ObjectProperties_LTG LineListXLS_DwgToXlsx", file)
             MakeWorkbook(file, {"Lines", "A14", "150"}, {"Lines", "F14", "A2"}, {"Lines", "H14", "80"}, {"Lines", "K14", "T-9"})
-            Run(s, "OPRUN ObjectProperties_LTG LineListXLS_XlsxToDwg", file)
+            s.RunChoosing("OPRUN ObjectProperties_LTG LineListXLS_XlsxToDwg", file)
             For Each handle In {h(0), h(1)}
                 Dim d = s.Data(Of ObjectProperties_LTG)(handle)
                 Assert.Equal({"150", "A2", "H", "80", "P-101", "T-9"}, {d.POE_DN, d.POE_PIPE_CLASS, d.POE_INSUL_TYPE, d.POE_INSUL_THK, d.POE_FROM, d.POE_TO})
@@ -109,7 +103,7 @@ Public Class LineListTests
             Dim h As String = Drawing(s, moduleName)(0)
             Dim file As String = MakeWorkbook(IO.Path.Combine(s.Folder, "other.xlsx"), {"POE_LINE_LIST", "A10", "Nominal size"}, {"POE_LINE_LIST", "A13", "150"}, {"POE_LINE_LIST", "B13", "W"})
             Dim before As Byte() = IO.File.ReadAllBytes(file)
-            Run(s, "OPRUN " & moduleName & " " & functionName, file)
+            s.RunChoosing("OPRUN " & moduleName & " " & functionName, file)
             Assert.Contains("XLSX-File is not a valid Line-List file", s.Output)
             Assert.Equal(before, IO.File.ReadAllBytes(file))
             Assert.Equal("100", If(moduleName = "ObjectProperties_LTG", s.Data(Of ObjectProperties_LTG)(h).POE_DN, s.Data(Of ObjectProperties2_LTG)(h).POE_DN))
@@ -120,9 +114,9 @@ Public Class LineListTests
     Public Sub WorkbookWithoutTheSheetIsRefusedAndCancelIsReported()
         Using s As New Session
             Drawing(s, "ObjectProperties2_LTG")
-            Run(s, "OPRUN ObjectProperties2_LTG LineListXLS_DwgToXlsx", LineList(s, "Lines"))
+            s.RunChoosing("OPRUN ObjectProperties2_LTG LineListXLS_DwgToXlsx", LineList(s, "Lines"))
             Assert.Contains("XLSX-File is not a valid Line-List file", s.Output)
-            Run(s, "OPRUN ObjectProperties2_LTG LineListXLS_XlsxToDwg", Nothing)
+            s.RunChoosing("OPRUN ObjectProperties2_LTG LineListXLS_XlsxToDwg", Nothing)
             Assert.Contains("No (valid) file selected, function cancelled.", s.Output)
         End Using
     End Sub

@@ -48,6 +48,13 @@ Public Class Session
         Return pOut.ToString.Substring(before)
     End Function
 
+    ''' <summary>Runs a function whose file dialog gets that file (Nothing cancels it).</summary>
+    Public Sub RunChoosing(command As String, file As String)
+        Using answers As New DialogAnswers(DialogAnswers.File(file))
+            Run(command)
+        End Using
+    End Sub
+
     ''' <summary>Runs LINE or INSERT and gives the new object's handle.</summary>
     Public Function Add(command As String) As String
         Return Run(command).Split({"Handle: "}, StringSplitOptions.None)(1).Trim
