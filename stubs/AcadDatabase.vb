@@ -37,28 +37,14 @@ Namespace Autodesk.AutoCAD.Geometry
     End Structure
 
     Public Class Point3dCollection
-        Private ReadOnly pItems As New List(Of Point3d)
-        Public Sub Add(p As Point3d)
-            pItems.Add(p)
-        End Sub
-        Public ReadOnly Property Count As Integer
-            Get
-                Return pItems.Count
-            End Get
-        End Property
-        Default Public ReadOnly Property Item(index As Integer) As Point3d
-            Get
-                Return pItems(index)
-            End Get
-        End Property
+        Inherits ObjectModel.Collection(Of Point3d)
     End Class
 
 End Namespace
 
 Namespace Autodesk.AutoCAD.Colors
+    ''' <summary>An entity's colour; pieces of a broken line take it over as it is.</summary>
     Public Class Color
-        ''' <summary>256 is "by layer".</summary>
-        Public Property ColorIndex As Short = 256
     End Class
 End Namespace
 
@@ -127,56 +113,16 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     End Structure
 
     Public Class ObjectIdCollection
-        Implements IEnumerable(Of ObjectId)
-        Private ReadOnly pIds As New List(Of ObjectId)
+        Inherits ObjectModel.Collection(Of ObjectId)
         Public Sub New()
         End Sub
         Public Sub New(ids As ObjectId())
-            pIds.AddRange(ids)
+            MyBase.New(New List(Of ObjectId)(ids))
         End Sub
-        Public Function Add(id As ObjectId) As Integer
-            pIds.Add(id)
-            Return pIds.Count - 1
-        End Function
-        Public Function Contains(id As ObjectId) As Boolean
-            Return pIds.Contains(id)
-        End Function
-        Public ReadOnly Property Count As Integer
-            Get
-                Return pIds.Count
-            End Get
-        End Property
-        Default Public ReadOnly Property Item(index As Integer) As ObjectId
-            Get
-                Return pIds(index)
-            End Get
-        End Property
-        Public Sub CopyTo(array As ObjectId(), index As Integer)
-            pIds.CopyTo(array, index)
-        End Sub
-        Public Function GetEnumerator() As IEnumerator(Of ObjectId) Implements IEnumerable(Of ObjectId).GetEnumerator
-            Return pIds.GetEnumerator
-        End Function
-        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return pIds.GetEnumerator
-        End Function
     End Class
 
     Public Class DBObjectCollection
-        Private ReadOnly pItems As New List(Of DBObject)
-        Public Sub Add(o As DBObject)
-            pItems.Add(o)
-        End Sub
-        Public ReadOnly Property Count As Integer
-            Get
-                Return pItems.Count
-            End Get
-        End Property
-        Default Public ReadOnly Property Item(index As Integer) As DBObject
-            Get
-                Return pItems(index)
-            End Get
-        End Property
+        Inherits ObjectModel.Collection(Of DBObject)
     End Class
 
     Public Structure TypedValue
@@ -333,7 +279,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Get
         End Property
 
-        Public ReadOnly Property Length As Double
+        Private ReadOnly Property Length As Double
             Get
                 Return StartPoint.DistanceTo(EndPoint)
             End Get
@@ -387,17 +333,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Property Invisible As Boolean
         Public Property Height As Double = 1.0
         Public Property Rotation As Double
-        Public Property Position As Point3d
-        Public Property TextStyleId As ObjectId
-
-        Public Sub New()
-        End Sub
-
+        ''' <summary>Position and text style are not kept: nothing here draws the text.</summary>
         Public Sub New(position As Point3d, text As String, tag As String, style As ObjectId)
-            Me.Position = position
             TextString = text
             Me.Tag = tag
-            TextStyleId = style
         End Sub
 
         Friend Overrides ReadOnly Property DxfName As String
@@ -537,7 +476,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend ReadOnly RegApps As New RegAppTable
         Private ReadOnly pModelSpace As New BlockTableRecord
 
-        Public Property Filename As String
+        Public ReadOnly Property Filename As String
         Public ReadOnly Property TransactionManager As TransactionManager
 
         Public Sub New(fileName As String)

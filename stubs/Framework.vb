@@ -121,13 +121,12 @@ Namespace TORTERIO.TORTERIOObjectProperties_BASE
             Public ReadOnly Property Description As String
             Public ReadOnly Property Icon As System.Drawing.Bitmap
             Public ReadOnly Property UserFunction As Action
-            Public ReadOnly Property ColorBackground As Boolean
+            ''' <summary>colorBackground colours the palette's button; no palette is drawn here.</summary>
             Friend Sub New(name As String, description As String, icon As System.Drawing.Bitmap, userFunction As Action, colorBackground As Boolean)
                 Me.Name = name
                 Me.Description = description
                 Me.Icon = icon
                 Me.UserFunction = userFunction
-                Me.ColorBackground = colorBackground
             End Sub
         End Class
     End Class
@@ -159,30 +158,25 @@ Namespace TORTERIO.TORTERIOObjectProperties_BASE
             trans.AddNewlyCreatedDBObject(record, True)
         End Sub
 
-        Private Shared Function selectByApp(ed As Editor, appName As String, interactive As Boolean, prompt As String) As ObjectIdCollection
+        Private Shared Function selectByApp(ed As Editor, appName As String) As ObjectIdCollection
             Dim found As New ObjectIdCollection
             Dim db As Database = ed.Document.Database
             Using trans As Transaction = db.TransactionManager.StartTransaction
-                Dim candidates As IEnumerable(Of ObjectId) = TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(trans, db, OpenMode.ForRead)
-                If interactive Then
-                    Dim res As PromptSelectionResult = ed.GetSelection(prompt)
-                    candidates = If(res.Status = PromptStatus.OK, res.Value.GetObjectIds, New ObjectId() {})
-                End If
-                For Each id In candidates
+                For Each id In TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(trans, db, OpenMode.ForRead)
                     If id.IsValid AndAlso Not id.IsErased AndAlso getAppTexts(trans.GetObject(id, OpenMode.ForRead).XData, appName) IsNot Nothing Then found.Add(id)
                 Next
             End Using
             Return found
         End Function
 
-        ''' <summary>All live objects (or, interactive, the selected ones) carrying the module's data.</summary>
+        ''' <summary>All live objects carrying the module's data (the plug-in asks for no interactive selection).</summary>
         Public Shared Function OPSelection_OPModule_Geom(ed As Editor, moduleItem As OPModules.OPModuleItem, interactive As Boolean, prompt As String, Optional msgType As TORTERIOTools.TORTERIOMessaging.MsgTypes = TORTERIOTools.TORTERIOMessaging.MsgTypes.Default) As ObjectIdCollection
-            Return selectByApp(ed, moduleItem.XDataAppName, interactive, prompt)
+            Return selectByApp(ed, moduleItem.XDataAppName)
         End Function
 
         ''' <summary>All live label blocks of the module.</summary>
         Public Shared Function OPSelection_OPModule_Label(ed As Editor, moduleItem As OPModules.OPModuleItem, interactive As Boolean, prompt As String, msgType As TORTERIOTools.TORTERIOMessaging.MsgTypes) As ObjectIdCollection
-            Return selectByApp(ed, moduleItem.LabelAppName, interactive, prompt)
+            Return selectByApp(ed, moduleItem.LabelAppName)
         End Function
 
         ''' <summary>Asks for one object until it carries the module's data, or Enter/ESC ends.</summary>
@@ -341,7 +335,6 @@ Namespace TORTERIO.TORTERIOTools
         Private Class Message
             Public Id As Long
             Public Text As String
-            Public Source As String
             Public Type As MsgTypes
             Public Ex As System.Exception
         End Class
@@ -356,7 +349,7 @@ Namespace TORTERIO.TORTERIOTools
 
         Public Shared Sub MessageAdd(text As String, source As String, Optional ex As System.Exception = Nothing, Optional type As MsgTypes = MsgTypes.Default, Optional showAtOnce As Boolean = False, Optional tag As Object = Nothing)
             pLastId += 1
-            pMessages.Add(New Message With {.Id = pLastId, .Text = text, .Source = source, .Type = type, .Ex = ex})
+            pMessages.Add(New Message With {.Id = pLastId, .Text = text, .Type = type, .Ex = ex})
             If showAtOnce Then MessagesShow(pLastId - 1, type)
         End Sub
 
@@ -427,10 +420,6 @@ Namespace TORTERIOPropGridTools
         Public Sub New(propertyType As Type)
             pType = propertyType
         End Sub
-
-        Public Overrides Function CanConvertFrom(context As ComponentModel.ITypeDescriptorContext, sourceType As Type) As Boolean
-            Return sourceType Is GetType(String) OrElse MyBase.CanConvertFrom(context, sourceType)
-        End Function
 
         Public Overrides Function ConvertFrom(context As ComponentModel.ITypeDescriptorContext, culture As Globalization.CultureInfo, value As Object) As Object
             Dim text As String = TryCast(value, String)
