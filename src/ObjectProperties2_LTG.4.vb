@@ -634,12 +634,12 @@ Partial Public Class ObjectProperties2_LTG
                             ' should always added
                             ' Overwrites added param of GeomInfo LtgObj!!! (and not used from LtgObj
                             Dim currentHandles As String = currentSheet.Cells(currentRowcounter, 51).Text.Trim
-                            If currentHandles <> "" Then
-                                currentHandles &= ";"
-                            End If
                             ' Both the list and the handle are wrapped in ';' so only whole
                             ' entries match: handle '1A' is not found inside '11A;2B'.
                             If Not (";" & currentHandles & ";").Contains(";" & LtgHandle & ";") Then
+                                If currentHandles <> "" Then
+                                    currentHandles &= ";"
+                                End If
                                 currentHandles &= LtgHandle
                             End If
                             currentSheet.Cells(currentRowcounter, 51).Value = currentHandles

@@ -40,6 +40,9 @@ Public Class LineListTests
             Assert.Equal({"-10", "", "0.5", "", "1.4571"}, {rows(1)(21), rows(1)(22), rows(1)(26), rows(1)(27), rows(1)(31)})
             Assert.Equal({Program.Doc.Name, h(0) & ";" & h(1), "PIPE;PIPE2"}, rows(1).Skip(49))
             Assert.Equal("", CellText(file, "POE_LINE_LIST", "C17"))
+            ' Exported again into the same workbook, the handles cell stays as it is.
+            s.RunChoosing("OPRUN ObjectProperties2_LTG LineListXLS_DwgToXlsx", file)
+            Assert.Equal(h(0) & ";" & h(1), CellText(file, "POE_LINE_LIST", "AY14"))
         End Using
     End Sub
 
