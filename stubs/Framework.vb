@@ -429,13 +429,6 @@ Namespace TORTERIOPropGridTools
             If target Is GetType(String) Then Return text
             Return Convert.ChangeType(Double.Parse(text.Trim, Globalization.NumberStyles.Float, If(culture, Globalization.CultureInfo.CurrentCulture)), target, Globalization.CultureInfo.InvariantCulture)
         End Function
-
-        Public Overrides Function ConvertTo(context As ComponentModel.ITypeDescriptorContext, culture As Globalization.CultureInfo, value As Object, destinationType As Type) As Object
-            If destinationType Is GetType(String) AndAlso TypeOf value Is IFormattable Then
-                Return DirectCast(value, IFormattable).ToString(Nothing, If(culture, Globalization.CultureInfo.CurrentCulture))
-            End If
-            Return MyBase.ConvertTo(context, culture, value, destinationType)
-        End Function
     End Class
 
 End Namespace

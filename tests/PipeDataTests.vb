@@ -48,8 +48,7 @@ Public Class PipeDataTests
             Dim h As String = s.Add("LINE 0,0 1000,0 PIPE")
             s.Run("OPSET ObjectProperties2_LTG - OPModule_LabelBlockName=POE_40_LINE_LABEL_1_LEFT;OPModule_LabelBlockLayer=LABELS;OPModule_LabelBlockScale=2;OPModule_LabelBlockRot90=90")
             ' Reload drops what is held in memory and reads the user settings again, as a new start does.
-            Dim settings As Configuration.ApplicationSettingsBase = GetType(ObjectProperties2_LTG).Assembly.GetType("TORTERIO.TalriVan.My.MySettings").GetProperty("Default").GetValue(Nothing)
-            settings.Reload()
+            Settings().Reload()
             Assert.Equal("LABELS", New ObjectProperties2_LTG().OPModule_LabelBlockLayer)
             Dim label As String = s.Add("OPLABEL ObjectProperties2_LTG " & h & " 500,50")
             Dim block As BlockReference = s.Obj(label)

@@ -3,10 +3,14 @@ Imports OfficeOpenXml
 ''' <summary>Workbooks and user settings that the jobs read, made by the tests.</summary>
 Public Module Workbooks
 
+    ''' <summary>The plug-in's user settings.</summary>
+    Public Function Settings() As Configuration.ApplicationSettingsBase
+        Return GetType(TORTERIO.TalriVan.ObjectProperties2_LTG).Assembly.GetType("TORTERIO.TalriVan.My.MySettings").GetProperty("Default").GetValue(Nothing)
+    End Function
+
     ''' <summary>Sets one of the plug-in's user settings, as an earlier run would have left it.</summary>
     Public Sub SetSetting(name As String, value As Object)
-        Dim settings As Configuration.ApplicationSettingsBase = GetType(TORTERIO.TalriVan.ObjectProperties2_LTG).Assembly.GetType("TORTERIO.TalriVan.My.MySettings").GetProperty("Default").GetValue(Nothing)
-        settings(name) = value
+        Settings()(name) = value
     End Sub
 
     ''' <summary>A workbook whose sheets get the given cells, e.g. {"Sheet1", "A1", "text"}.</summary>
