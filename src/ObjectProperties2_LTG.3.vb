@@ -215,6 +215,7 @@ Partial Public Class ObjectProperties2_LTG
                         xlsxFile = Nothing
                     Catch ex As Exception
                         TORTERIOTools.TORTERIOMessaging.MessageAdd("Error saving XLSX-File for line '" & ltgRowView("POE_LINE_ID").ToString & "' , function cancelled.", "TORTERIO.TalriVan.ObjectProperties_LTG.MaterialListXLS_DwgToXlsx")
+                        xlsxFile.Dispose()
                         ' A save error stops the export for all remaining lines.
                         Exit For
                     End Try
@@ -380,6 +381,8 @@ Partial Public Class ObjectProperties2_LTG
 
                 End If
             Catch ex As Exception
+                TORTERIOMessaging.MessageAdd("Error reading MTO-Blocks, function cancelled.", "TORTERIO.TalriVan.ObjectProperties_LTG.getMtoBlockData", ex)
+                retMtoBlocksTable = Nothing
             Finally
                 If Not (acTrans Is Nothing) Then
                     acTrans.Dispose()

@@ -148,8 +148,8 @@ Partial Public Class ObjectProperties2_LTG
                 ' maybe check on dividing by 0?  Throw error in such case?
                 If Val(ImpParts(1)) <> 0.0 Then
                     ' Reached only for a fraction with no whole-inch part, since hyphens became
-                    ' spaces above: '1/2"' gives 0.5.
-                    retVal = Val(ImpParts(0)) / Val(ImpParts(1))
+                    ' spaces above: '1/2"' gives 1.27.
+                    retVal = Val(ImpParts(0)) / Val(ImpParts(1)) * 2.54
                 Else
                     ' ignore wrongly formatted values so 2\" equals 2 again
                     retVal = Val(ImpParts(0))
@@ -194,9 +194,7 @@ Partial Public Class ObjectProperties2_LTG
         ' project name
         Dim FilePart1ProjName As String = createValidFilename(MtoHeaderDetail.ProjectName)
         Dim FilePart2Phase As String = "BOM"
-        ' The line ID goes into the file name unfiltered, so it must already hold only characters
-        ' that are legal in a file name.
-        Dim FilePart3LineID As String = LtgDataRow.Item("POE_LINE_ID").ToString
+        Dim FilePart3LineID As String = createValidFilename(LtgDataRow.Item("POE_LINE_ID").ToString)
         Dim FilePart4RevNr As String = createValidFilename(MtoHeaderDetail.RevisionNumber)
         ' yyyyMMdd gives eight digits with no separators.
         Dim FilePart5RevDate As String = Format(MtoHeaderDetail.RevisionDate, "yyyyMMdd")
@@ -294,7 +292,7 @@ Partial Public Class ObjectProperties2_LTG
             ' so loop from 1 to max
             For xCounter As Integer = 1 To MaxColCounter
                 For yCounter As Integer = 1 To MaxRowCounter
-                    Dim cellContents As Object = XlsxSheet.Cells(xCounter, yCounter).Value
+                    Dim cellContents As Object = XlsxSheet.Cells(yCounter, xCounter).Value
                     If Not cellContents Is Nothing Then
                         ' may 'contain' "template" which needs to replace
                         Dim copyCellContents As String = cellContents.ToString
@@ -384,8 +382,8 @@ Partial Public Class ObjectProperties2_LTG
 
                         ' Writing back only changed text leaves numbers and dates in untouched
                         ' cells with their original type.
-                        If copyCellContents <> XlsxSheet.Cells(xCounter, yCounter).Value.ToString Then
-                            XlsxSheet.Cells(xCounter, yCounter).Value = copyCellContents
+                        If copyCellContents <> XlsxSheet.Cells(yCounter, xCounter).Value.ToString Then
+                            XlsxSheet.Cells(yCounter, xCounter).Value = copyCellContents
                         End If
                     End If
                 Next
@@ -520,7 +518,7 @@ Partial Public Class ObjectProperties2_LTG
 
         Try
             For xCounter As Integer = 1 To MaxColCounter
-                XlsxSheet.Cells(xCounter, CurrentRow).Clear()
+                XlsxSheet.Cells(CurrentRow, xCounter).Clear()
             Next
         Catch ex As Exception
             TORTERIOMessaging.MessageAdd("Unknown error clearing datarow in Xlsx for LineID '" & LtgDataRow.Item("POE_LINE_ID").ToString & "' / Row:" & CurrentRow.ToString & ".",
@@ -674,7 +672,7 @@ Partial Public Class ObjectProperties2_LTG
                         ' 5) Loop over end of file add filler rows after last record until first two filled lines encountered
                         ' dump function and add empty rows from first referring to new sheet, 
                         Dim currentFillerRowcounter As Integer = 0
-                        ' A row with a non-empty cell in columns 1 to 60 gets that cell blanked
+                        ' A row with non-empty cells in columns 1 to 60 gets those cells blanked
                         ' and resets the count. The loop ends after 11 consecutive rows with no
                         ' content in those columns.
                         Do
@@ -686,9 +684,6 @@ Partial Public Class ObjectProperties2_LTG
                                         currentSheet.Cells(currentRowcounter, colCounter).Value = ""
                                         RowTemplateOK = False
                                     End If
-                                End If
-                                If Not RowTemplateOK Then
-                                    Exit For
                                 End If
                             Next
                             If RowTemplateOK Then
@@ -715,13 +710,16 @@ Partial Public Class ObjectProperties2_LTG
                 End If
 
             Catch ex As Exception
-                '  nothing batter today here
                 If ex.GetType().Name.ToUpper() Like "IOEXCEPTION" Then
                     TORTERIOMessaging.MessageAdd("Error saving file '" & CurrentXlsxFile & "', the file seems to be opened.",
                                             "TORTERIO.TalriVan.ObjectProperties_LTG.LineListXLS_DwgToXlsx",
                                             ex, TORTERIOMessaging.MsgTypes.All, False, Nothing)
-                    hasChanged = False
+                Else
+                    TORTERIOMessaging.MessageAdd("Unknown error exporting to file '" & CurrentXlsxFile & "'.",
+                                            "TORTERIO.TalriVan.ObjectProperties_LTG.LineListXLS_DwgToXlsx",
+                                            ex, TORTERIOMessaging.MsgTypes.All, False, Nothing)
                 End If
+                hasChanged = False
             Finally
                 ' show in integration message, not in rows, custom message?
                 Dim FinalMsg As String = "Excel export finished"

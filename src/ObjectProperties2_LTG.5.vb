@@ -101,6 +101,10 @@ Partial Class ObjectProperties2_LTG
                     End If
                 End If
             Catch ex As Exception
+                TORTERIOMessaging.MessageAdd("Error reading file '" & XlsFileName & "'.",
+                                        "TORTERIO.TalriVan.ObjectProperties_LTG.LineListXLS_XlsxToDwg", ex,
+                                        TORTERIOMessaging.MsgTypes.DEBUG_UserInfo, False, Nothing)
+                sMsgXLS2DWG &= " with errors (during XLSX-Read)."
             Finally
                 If Not xlPkg Is Nothing Then
                     If xlSave Then
@@ -220,22 +224,22 @@ Partial Class ObjectProperties2_LTG
         Dim XlsFoundCountNeeded As Integer = 4
 
         For FieldIdx As Integer = 1 To 8
-            Dim sColHead As String = XlsSheet.Cells(HeaderRowIndex, FieldIdx).Value.ToString.Trim.ToUpper
+            Dim sColHead As String = Convert.ToString(XlsSheet.Cells(HeaderRowIndex, FieldIdx).Value).Trim.ToUpper
             ' Headings are compared without spaces or dots, so "Fluid Code" becomes
             ' "FLUIDCODE" and "Line Number" becomes "LINENUMBER".
             sColHead = sColHead.Replace(" ", "").Replace(".", "")
             Select Case sColHead
                 Case "FLUIDCODE"
-                    xlFluidCode = XlsSheet.Cells(CurrentRowIndex, FieldIdx).Value.ToString.Trim.ToUpper
+                    xlFluidCode = Convert.ToString(XlsSheet.Cells(CurrentRowIndex, FieldIdx).Value).Trim.ToUpper
                     XlsFoundCount += 1
                 Case "UNIT"
-                    xlUnit = XlsSheet.Cells(CurrentRowIndex, FieldIdx).Value.ToString.Trim.ToUpper
+                    xlUnit = Convert.ToString(XlsSheet.Cells(CurrentRowIndex, FieldIdx).Value).Trim.ToUpper
                     XlsFoundCount += 1
                 Case "SECTION"
-                    xlSection = XlsSheet.Cells(CurrentRowIndex, FieldIdx).Value.ToString.ToUpper
+                    xlSection = Convert.ToString(XlsSheet.Cells(CurrentRowIndex, FieldIdx).Value).Trim.ToUpper
                     XlsFoundCount += 1
                 Case "LINENUMBER"
-                    xlLineNumber = XlsSheet.Cells(CurrentRowIndex, FieldIdx).Value.ToString.ToUpper
+                    xlLineNumber = Convert.ToString(XlsSheet.Cells(CurrentRowIndex, FieldIdx).Value).Trim.ToUpper
                     XlsFoundCount += 1
             End Select
         Next

@@ -326,8 +326,8 @@ Partial Public Class ObjectProperties2_LTG
                                         ' handle value of 675 is written as "&h2A3". It is written
                                         ' only when it differs, so blocks that are already current
                                         ' don't count as changed.
-                                        If tAttRefHandle.TextString <> "&h" & Hex(tCurve.Handle.Value) Then
-                                            tAttRefHandle.TextString = "&h" & Hex(tCurve.Handle.Value)
+                                        If tAttRefHandle.TextString <> "&h" & Hex(tOPCurveId.Handle.Value) Then
+                                            tAttRefHandle.TextString = "&h" & Hex(tOPCurveId.Handle.Value)
                                             tChanged = True
                                         End If
                                     End If

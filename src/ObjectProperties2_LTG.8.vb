@@ -33,8 +33,9 @@ Partial Public Class ObjectProperties2_LTG
       Dim XDataFound_OPLabelV2 = False
       Dim XDataRebFB As New ResultBuffer
       Dim XDataRebFB_OK = False
-      ' Entries are collected only from the V1 app-name entry onward. The app-name entry is
-      ' written under the V2 name, and the values after it are copied unchanged.
+      ' Entries are collected only from the V1 app-name entry up to the next application's entry.
+      ' The app-name entry is written under the V2 name, and the values after it are copied
+      ' unchanged.
       For Each TVItem As TypedValue In XDataOPLabel
        If TVItem.TypeCode = 1001 AndAlso TVItem.Value.ToString = "TORTERIO_ObjectProperties....TORTERIO.TalriVan.ObjectProperties_LTG....OPLabel" Then
         XDataFound_OPLabelV1 = True
@@ -44,6 +45,8 @@ Partial Public Class ObjectProperties2_LTG
         XDataFound_OPLabelV2 = True
         XDataFound_OPLabelV1 = False
         Exit For
+       ElseIf TVItem.TypeCode = 1001 Then
+        XDataFound_OPLabelV1 = False
        End If
        If XDataFound_OPLabelV1 Then
         XDataRebFB_OK = True
@@ -185,11 +188,13 @@ Partial Public Class ObjectProperties2_LTG
     End If
 
    Catch ex As Exception
-    ' An IOException clears SaveXlsData so the Finally block does not try to save.
+    ' Any error clears SaveXlsData so the Finally block does not try to save.
     If ex.GetType.Name.ToUpper Like "IOEXCEPTION" Then
      MessageAdd("Error saving file '" & XlSFileName & "', the file seems to be opened.", "TORTERIO.TalriVan.ObjectProperties_LTG.LineListXLS_DwgToXlsx", ex, MsgTypes.Err)
-     SaveXlsData = False
+    Else
+     MessageAdd2("Unknown error", ex, MsgTypes.Err)
     End If
+    SaveXlsData = False
    Finally
     Dim txtExportStatus As String = "Excel export finished"
     If Not AcTrans Is Nothing Then

@@ -67,6 +67,7 @@ Partial Public Class ObjectProperties2_LTG
                 Dim SelLtgItem As selectObjectsFromLtgProperties_PropItem = pselLtgProperties(key)
                 ' An object already in its group is not added twice.
                 If Not SelLtgItem.pObjIDs.Contains(ObjID) Then SelLtgItem.pObjIDs.Add(ObjID)
+                Res = True
             Else
                 ' With addOnlyIfPropsMatching set, an object can only join a group that already
                 ' exists, and unseen combinations are dropped. This lets a first pass define the
@@ -74,6 +75,7 @@ Partial Public Class ObjectProperties2_LTG
                 If Not addOnlyIfPropsMatching Then
                     Dim SelLtgItem As New selectObjectsFromLtgProperties_PropItem(DN, LINE_ID, PIPE_CLASS, ObjID)
                     pselLtgProperties.Add(key, SelLtgItem)
+                    Res = True
                 End If
             End If
             Return Res

@@ -484,6 +484,7 @@ Public Class ObjectProperties_LTG
                         XlsxPackage = Nothing
                     Catch ex As Exception
                         TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd("Error saving XLSX-File for line '" & LineDataRow("POE_LINE_ID").ToString & "' , function cancelled.", "TORTERIO.TalriVan.ObjectProperties_LTG.MaterialListXLS_DwgToXlsx")
+                        XlsxPackage.Dispose()
                         Exit For
                     End Try
                 End If
@@ -681,7 +682,8 @@ Public Class ObjectProperties_LTG
                 End If
 
             Catch ex As Exception
-
+                TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd("Error reading MTO-Blocks, function cancelled.", "TORTERIO.TalriVan.ObjectProperties_LTG.getMtoBlockData", ex)
+                TableStruct = Nothing
             Finally
                 'Ende transaction
                 If tr IsNot Nothing Then
@@ -853,7 +855,7 @@ Public Class ObjectProperties_LTG
                     ' A zero or missing denominator falls back to the numerator, so no division by
                     ' zero happens here.
                     If Val(SplDN(1)) <> 0 Then
-                        retVal = Val(SplDN(0)) / Val(SplDN(1))
+                        retVal = Val(SplDN(0)) / Val(SplDN(1)) * 2.54
                     Else
                         retVal = Val(SplDN(0))
                     End If
@@ -881,11 +883,11 @@ Public Class ObjectProperties_LTG
         'Create the Filename for The line
         Dim FileName As String 'ProjectName_BOM_LINEID_REVNUMBER_REVDate.XLSX
 
-        ' The file name is ProjectName_BOM_LINEID_REV_yyyyMMdd.xlsx. Only the project and revision
-        ' parts are filtered through createValidFilename; the line ID is used as it is.
+        ' The file name is ProjectName_BOM_LINEID_REV_yyyyMMdd.xlsx. The project, line ID and
+        ' revision parts are filtered through createValidFilename.
         FileName = createValidFilename(MtoHeaderDetail.ProjectName) & "_" &
                     "BOM" & "_" &
-                    LtgDataRow("POE_LINE_ID").ToString & "_" &
+                    createValidFilename(LtgDataRow("POE_LINE_ID").ToString) & "_" &
                     createValidFilename(MtoHeaderDetail.RevisionNumber) & "_" &
                     Format(MtoHeaderDetail.RevisionDate, "yyyyMMdd") & ".xlsx"
 
@@ -951,11 +953,10 @@ Public Class ObjectProperties_LTG
         Dim retVal As Boolean = True
 
         Try
-            ' EPPlus Cells takes the row first, so Colcount walks the rows and RowCount walks the
-            ' columns. With both limits at 30, A1:AD30 is scanned.
+            ' EPPlus Cells takes the row first. With both limits at 30, A1:AD30 is scanned.
             For Colcount As Integer = 1 To MaxColCounter
                 For RowCount As Integer = 1 To MaxRowCounter
-                    Dim CellValue As Object = XlsxSheet.Cells(Colcount, RowCount).Value
+                    Dim CellValue As Object = XlsxSheet.Cells(RowCount, Colcount).Value
                     If CellValue IsNot Nothing Then
                         Dim NewCelltext As String = CellValue.ToString
                         If NewCelltext.Contains("<") AndAlso NewCelltext.Contains(">") Then
@@ -984,8 +985,8 @@ Public Class ObjectProperties_LTG
                         End If
                         ' A cell is written only when its text changed, so cells without
                         ' placeholders keep their value type, such as numbers and dates.
-                        If NewCelltext <> XlsxSheet.Cells(Colcount, RowCount).Value.ToString Then
-                            XlsxSheet.Cells(Colcount, RowCount).Value = NewCelltext
+                        If NewCelltext <> XlsxSheet.Cells(RowCount, Colcount).Value.ToString Then
+                            XlsxSheet.Cells(RowCount, Colcount).Value = NewCelltext
                         End If
                     End If
                 Next
@@ -1108,7 +1109,7 @@ Public Class ObjectProperties_LTG
 
         Try
             For Colcount As Integer = 1 To MaxColCounter
-                XlsxSheet.Cells(Colcount, CurrentRow).Clear()
+                XlsxSheet.Cells(CurrentRow, Colcount).Clear()
             Next
         Catch ex As Exception
             TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd("Unknown error clearing datarow in Xlsx for LineID '" & LtgDataRow("POE_LINE_ID").ToString & "' / Row:" & CurrentRow.ToString & ".", "TORTERIO.TalriVan.ObjectProperties_LTG.fillMtoXlsxDataRowEmpty", ex)
@@ -1240,14 +1241,15 @@ Public Class ObjectProperties_LTG
                 End If
 
             Catch ex As Exception
-                ' Only the exact type name IOException matches, not derived types. Such an error
-                ' is logged and blocks the save. Other exceptions are not logged, and the save
-                ' runs if the flag was already set.
+                ' Only the exact type name IOException matches, not derived types. Any error is
+                ' logged and blocks the save.
                 If ex.GetType.Name.ToUpper Like "IOEXCEPTION" Then
                     'File error
                     TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd("Error saving file '" & ExcelDestFile & "', the file seems to be opened.", "TORTERIO.TalriVan.ObjectProperties_LTG.LineListXLS_DwgToXlsx", ex)
-                    saveXlsxFlag = False
+                Else
+                    TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd("Unknown error exporting to file '" & ExcelDestFile & "'.", "TORTERIO.TalriVan.ObjectProperties_LTG.LineListXLS_DwgToXlsx", ex)
                 End If
+                saveXlsxFlag = False
             Finally
                 'save and toMSG
                 Dim XlsText As String = "Excel export finished"
@@ -1382,7 +1384,8 @@ Public Class ObjectProperties_LTG
 
 
             Catch ex As Exception
-
+                TORTERIOTools.TORTERIOMessaging.MessageAdd("Error reading file '" & ExcelSourceFile & "'.", "TORTERIO.TalriVan.ObjectProperties_LTG.LineListXLS_XlsxToDwg", ex)
+                AcadMsgTxt &= " with errors (during XLSX-Read)."
             Finally
                 If XlsxPackage IsNot Nothing Then
                     If UpdGeomFromXls Then
@@ -1500,26 +1503,23 @@ Public Class ObjectProperties_LTG
         'Checks 1: alle 4 Sortierkriterien müssen in der Header-Spalte vorkommen
         Dim retCounter As Integer = 0
         Dim MinCounter As Integer = 4
-        ' Header cells 1 to 8 and the four key cells of the row must all hold a value: Value()
-        ' returns Nothing for an empty cell and ToString then throws. Spaces and dots are removed,
-        ' so "Fluid Code" becomes FLUIDCODE and "Line Number" becomes LINENUMBER.
+        ' An empty header or key cell reads as "". Spaces and dots are removed, so "Fluid Code"
+        ' becomes FLUIDCODE and "Line Number" becomes LINENUMBER.
         For colCounter As Integer = 1 To 8
-            Dim hdrVal As String = XlsSheet.Cells(HeaderRowIndex, colCounter).Value().ToString().Trim().ToUpper
+            Dim hdrVal As String = Convert.ToString(XlsSheet.Cells(HeaderRowIndex, colCounter).Value()).Trim().ToUpper
             hdrVal = hdrVal.Replace(" ", "").Replace(".", "")
             Select Case hdrVal
                 Case "FLUIDCODE"
-                    keyFluid = XlsSheet.Cells(CurrentRowIndex, colCounter).Value().ToString().Trim().ToUpper
+                    keyFluid = Convert.ToString(XlsSheet.Cells(CurrentRowIndex, colCounter).Value()).Trim().ToUpper
                     retCounter += 1
                 Case "UNIT"
-                    keyUnit = XlsSheet.Cells(CurrentRowIndex, colCounter).Value().ToString().Trim().ToUpper
+                    keyUnit = Convert.ToString(XlsSheet.Cells(CurrentRowIndex, colCounter).Value()).Trim().ToUpper
                     retCounter += 1
                 Case "SECTION"
-                    ' Unlike fluid and unit, section and line number are not trimmed here, so
-                    ' stray spaces in the sheet stop a match.
-                    keySection = XlsSheet.Cells(CurrentRowIndex, colCounter).Value().ToString().ToUpper
+                    keySection = Convert.ToString(XlsSheet.Cells(CurrentRowIndex, colCounter).Value()).Trim().ToUpper
                     retCounter += 1
                 Case "LINENUMBER"
-                    keyLineNumber = XlsSheet.Cells(CurrentRowIndex, colCounter).Value().ToString().ToUpper
+                    keyLineNumber = Convert.ToString(XlsSheet.Cells(CurrentRowIndex, colCounter).Value()).Trim().ToUpper
                     retCounter += 1
                 Case Else
 
@@ -2218,9 +2218,11 @@ Public Class ObjectProperties_LTG
                 ' An object found twice, e.g. as a seed and again in the search, is stored only
                 ' once.
                 If Not tmpObj.pObjIDs.Contains(ObjID) Then tmpObj.pObjIDs.Add(ObjID)
+                retVal = True
             ElseIf Not addOnlyIfPropsMatching Then
                 Dim tmpOP As New selectObjectsFromLtgProperties_PropItem(DN, LINE_ID, PIPE_CLASS, ObjID)
                 pselLtgProperties.Add(KeyOP, tmpOP)
+                retVal = True
             End If
 
             Return retVal

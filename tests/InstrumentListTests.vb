@@ -59,6 +59,17 @@ Public Class InstrumentListTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub UnreadableWorkbookIsReported()
+        Using s As New Session
+            Drawing(s)
+            Dim file As String = IO.Path.Combine(s.Folder, "instruments.xlsx")
+            IO.File.WriteAllText(file, "not a workbook")
+            s.RunChoosing("OPRUN ObjectProperties2_LTG InstrumentListXLS_DwgToXlsx", file)
+            Assert.Contains("Unknown error", s.Output)
+        End Using
+    End Sub
+
     <Theory, InlineData("InstrumentListXLS_DwgToXlsx"), InlineData("InstrumentListXLS_XlsxToDwg")>
     Public Sub WorkbookWithoutTheLineIdHeadingIsRefused(functionName As String)
         Using s As New Session

@@ -26,6 +26,29 @@ Public Class UpdateTests
         End Using
     End Sub
 
+    ''' <summary>A V1 line and its label, which also gets that application's entry; gives line and label.</summary>
+    Private Shared Function LabelWithEntry(s As Session, appName As String, entry As TypedValue) As String()
+        Dim line As String = s.Add("LINE 0,0 1000,0 PIPE")
+        s.Run("OPSET ObjectProperties_LTG " & line & " POE_DN=100")
+        Dim label As String = s.Add("OPLABEL ObjectProperties_LTG " & line & " 500,50")
+        Using tr As Transaction = Program.Doc.Database.TransactionManager.StartTransaction
+            OPCADTools.registerApp(tr, Program.Doc.Database, appName)
+            s.Obj(label).XData = New ResultBuffer(New TypedValue(1001, appName), entry)
+        End Using
+        Return {line, label}
+    End Function
+
+    <Fact>
+    Public Sub OtherApplicationsLabelDataStaysItsOwn()
+        Using s As New Session
+            Dim h As String() = LabelWithEntry(s, "OTHER", New TypedValue(1000, "other value"))
+            Dim line As String = h(0), label As String = h(1)
+            s.Run(Update)
+            Assert.Equal({"1001 TORTERIO_ObjectProperties....TORTERIO.TalriVan.ObjectProperties_LTG....OPLabel", "1005 " & line, "1001 OTHER", "1000 other value",
+                          "1001 TORTERIO_ObjectProperties....TORTERIO.TalriVan.ObjectProperties2_LTG....OPLabel", "1005 " & line}, LabelData(s, label))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub DrawingWithoutV1ObjectsShowsItsMessage()
         Using s As New Session
@@ -37,14 +60,7 @@ Public Class UpdateTests
     <Fact>
     Public Sub LabelWithV2DataStaysAsItIs()
         Using s As New Session
-            Dim line As String = s.Add("LINE 0,0 1000,0 PIPE")
-            s.Run("OPSET ObjectProperties_LTG " & line & " POE_DN=100")
-            Dim label As String = s.Add("OPLABEL ObjectProperties_LTG " & line & " 500,50")
-            Using tr As Transaction = Program.Doc.Database.TransactionManager.StartTransaction
-                Dim appName As String = OPModules.getOPModuleItem(GetType(ObjectProperties2_LTG)).LabelAppName
-                OPCADTools.registerApp(tr, Program.Doc.Database, appName)
-                s.Obj(label).XData = New ResultBuffer(New TypedValue(1001, appName), New TypedValue(1005, "AB"))
-            End Using
+            Dim label As String = LabelWithEntry(s, OPModules.getOPModuleItem(GetType(ObjectProperties2_LTG)).LabelAppName, New TypedValue(1005, "AB"))(1)
             Dim before As String() = LabelData(s, label)
             s.Run(Update)
             Assert.Equal(before, LabelData(s, label))
