@@ -264,8 +264,8 @@ Partial Public Class ObjectProperties2_LTG
 
     ''' <summary>
     ''' Selects every block reference in the drawing and keeps those that carry the three key
-    ''' attributes. An exception ends the scan without a message, and the rows read up to that point
-    ''' are returned. The transaction is only read from and is always disposed.
+    ''' attributes. An exception ends the scan with a message, and Nothing is returned. The
+    ''' transaction is only read from and is always disposed.
     ''' </summary>
     Private Function getMtoBlockData(ByRef AcadDoc As Document) As DataTable
         Dim retMtoBlocksTable As DataTable = Nothing
