@@ -168,11 +168,11 @@ Partial Public Class ObjectProperties2_LTG
       Next
 
       If SortedList_LinelistData.Count > 0 Then
-       ' Data rows start at 10 below header row 8, the same rows the import scans and
-       ' testXls2Structure checks.
-       Dim RowNo_Ini As Integer = 10
+       ' Data rows start at cXLS2StartRow below header row cXLS2HeaderRow, the same rows the
+       ' import scans and testXls2Structure checks.
+       Dim RowNo_Ini As Integer = cXLS2StartRow
        For Each kvp As KeyValuePair(Of String, SortedList(Of String, String)) In SortedList_LinelistData
-        updateXls2FromGeomInfo(AcadDoc, AcTrans, XlSSheet, 8, RowNo_Ini, kvp)
+        updateXls2FromGeomInfo(AcadDoc, AcTrans, XlSSheet, cXLS2HeaderRow, RowNo_Ini, kvp)
         RowNo_Ini += 1
         ' The workbook is saved only if at least one row was written.
         SaveXlsData = True
@@ -251,11 +251,11 @@ Partial Public Class ObjectProperties2_LTG
     If testXls2Structure(XlSSheet) Then
      AcadTrans = AcadDatabase.TransactionManager.StartTransaction
 
-     ' The scan starts at data row 10 in the handle column. Up to ten blank handle cells in a row
-     ' are skipped, and the eleventh consecutive blank ends the scan. Any filled cell resets the
-     ' count, even if its handle finds no object.
+     ' The scan starts at data row cXLS2StartRow in the handle column. Up to ten blank handle
+     ' cells in a row are skipped, and the eleventh consecutive blank ends the scan. Any filled
+     ' cell resets the count, even if its handle finds no object.
      Dim rowEmpty As Integer = 0
-     Dim rowNo As Integer = 10
+     Dim rowNo As Integer = cXLS2StartRow
      Do
       Dim XlRange As OfficeOpenXml.ExcelRange = XlSSheet.Cells(rowNo, cXLS2BlockHandleColumn)
       If Not XlRange Is Nothing AndAlso Not XlRange.Value Is Nothing AndAlso XlRange.Text.Trim.Length > 0 Then
@@ -266,7 +266,7 @@ Partial Public Class ObjectProperties2_LTG
        If Not objBase Is Nothing Then
         Dim objBlref As BlockReference = TryCast(objBase, BlockReference)
         If Not objBlref Is Nothing Then
-         updateGeomFromXls2(AcadTrans, objBlref, XlSSheet, 8, rowNo)
+         updateGeomFromXls2(AcadTrans, objBlref, XlSSheet, cXLS2HeaderRow, rowNo)
 
          SaveXlsData = True
         End If
@@ -336,7 +336,7 @@ Partial Public Class ObjectProperties2_LTG
   End If
 
   If testOK Then
-   testOK = (XlsSheet.Cells(8, 3).Text.ToUpper() = "LINE-ID")
+   testOK = (XlsSheet.Cells(cXLS2HeaderRow, 3).Text.ToUpper() = "LINE-ID")
    If Not testOK Then
     MessageAdd2("XLSX-File is not a valid Item-List file (structure of the file does not meet the rules, Cell 8,3 <> 'Line-ID'), function cancelled.", MsgTypes.Err)
    End If

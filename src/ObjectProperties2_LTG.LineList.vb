@@ -31,7 +31,7 @@ Partial Class ObjectProperties2_LTG
                     Dim GeomsFromDwg As List(Of ObjectProperties2_LTG) = Me.getGeomFromDrawing
                     If Not GeomsFromDwg Is Nothing AndAlso GeomsFromDwg.Count > 0 Then
                         ' Data rows start at cXLSStartRow; the header row passed to the
-                        ' helpers is fixed at 10.
+                        ' helpers is cXLSHeaderRow.
                         Dim row As Integer = Me.cXLSStartRow
                         Dim rCountEmptyCells As Integer = 0
                         Dim docLock As Autodesk.AutoCAD.ApplicationServices.DocumentLock = Nothing
@@ -51,12 +51,12 @@ Partial Class ObjectProperties2_LTG
                                 Dim c As ExcelRange = ws.Cells(row, 2) 'POE_TAG
                                 If Not c Is Nothing AndAlso Not c.Value Is Nothing AndAlso c.Text.Trim.Length > 0 Then
                                     'cells may not be empty
-                                    Dim oFound As List(Of ObjectProperties2_LTG) = Me.findGeomFromXlsInfo(ws, 10, row, GeomsFromDwg)
+                                    Dim oFound As List(Of ObjectProperties2_LTG) = Me.findGeomFromXlsInfo(ws, cXLSHeaderRow, row, GeomsFromDwg)
 
                                     If Not oFound Is Nothing AndAlso oFound.Count > 0 Then
                                         ' Every matching line is updated, not just the first,
                                         ' all inside the shared transaction.
-                                        Me.updateGeomFromXlsInfo(oDoc, t, ws, 10, row, oFound)
+                                        Me.updateGeomFromXlsInfo(oDoc, t, ws, cXLSHeaderRow, row, oFound)
                                         ws.Cells(row, Me.cXLS2FilenameColumn).Value = "GeomUpdated"
                                     Else
                                         ws.Cells(row, Me.cXLS2FilenameColumn).Value = "Geom not found"

@@ -397,7 +397,7 @@ Partial Public Class ObjectProperties2_LTG
 
         If RetVal Then
             ' The displayed text is compared without trimming. Case is ignored, but " SIZE" fails.
-            RetVal = CType(XlsSheet.Cells(10, 1), ExcelRange).Text.ToUpper = "SIZE"
+            RetVal = CType(XlsSheet.Cells(cXLSHeaderRow, 1), ExcelRange).Text.ToUpper = "SIZE"
             If RetVal = False Then TORTERIOMessaging.MessageAdd("XLSX-File is not a valid Line-List file (structure of the file does not meet the rules, Cell 10,1 <> 'SIZE'), function cancelled.",
                                                             "TORTERIO.TalriVan.ObjectProperties_LTG.testXlsStructure", Nothing, TORTERIOMessaging.MsgTypes.Error, False, Nothing)
         End If

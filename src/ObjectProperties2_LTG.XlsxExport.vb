@@ -624,7 +624,7 @@ Partial Public Class ObjectProperties2_LTG
                             If CurrentLtg.SortKey <> CurrentSortVal Then
                                 currentRowcounter += 1
                                 ' add general data from keyinfo = lineid + sizes, not equal to SortKeyWithSize!
-                                updateXlsFromGeomInfo(currentSheet, 10, currentRowcounter, CurrentLtg, CurrentDwgName)
+                                updateXlsFromGeomInfo(currentSheet, cXLSHeaderRow, currentRowcounter, CurrentLtg, CurrentDwgName)
 
                                 CurrentSortVal = CurrentLtg.SortKey
                             End If
@@ -658,7 +658,7 @@ Partial Public Class ObjectProperties2_LTG
                             ' _Update from POID's in AutoCAD?? or just use the POID when reading Sheet so first add POID-data in Ltg-class??
 
                             ' get info from Autocad directly...
-                            updateXlsFromGeomInfo_PID(currentSheet, 10, currentRowcounter, CurrentLtg)
+                            updateXlsFromGeomInfo_PID(currentSheet, cXLSHeaderRow, currentRowcounter, CurrentLtg)
 
 
                             ' mark file as changed if needed (first loop done now (and something found to be real or not)
