@@ -48,8 +48,7 @@ Partial Public Class ObjectProperties2_LTG
                 If tCurve IsNot Nothing Then 'objectid of entity
 
                     'get strartpoint
-                    Dim tString As String = vbCrLf & "Break-Point 1: "
-                    If getPoint(tDwgEd, tString, New Point3d(), False, StartPoint) = True Then
+                    If getPoint(tDwgEd, vbCrLf & "Break-Point 1: ", New Point3d(), False, StartPoint) = True Then
 
                         ' Pressing Enter here returns the first point as the second, so both break
                         ' points are the same point.

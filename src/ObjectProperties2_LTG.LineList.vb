@@ -32,7 +32,7 @@ Partial Class ObjectProperties2_LTG
                     If Not GeomsFromDwg Is Nothing AndAlso GeomsFromDwg.Count > 0 Then
                         ' Data rows start at cXLSStartRow; the header row passed to the
                         ' helpers is cXLSHeaderRow.
-                        Dim row As Integer = Me.cXLSStartRow
+                        Dim row As Integer = cXLSStartRow
                         Dim rCountEmptyCells As Integer = 0
                         Dim docLock As Autodesk.AutoCAD.ApplicationServices.DocumentLock = Nothing
                         Dim oDoc As Autodesk.AutoCAD.ApplicationServices.Document = TORTERIOAcConn.AcadDocument_Current
@@ -57,9 +57,9 @@ Partial Class ObjectProperties2_LTG
                                         ' Every matching line is updated, not just the first,
                                         ' all inside the shared transaction.
                                         Me.updateGeomFromXlsInfo(oDoc, t, ws, cXLSHeaderRow, row, oFound)
-                                        ws.Cells(row, Me.cXLS2FilenameColumn).Value = "GeomUpdated"
+                                        ws.Cells(row, cXLS2FilenameColumn).Value = "GeomUpdated"
                                     Else
-                                        ws.Cells(row, Me.cXLS2FilenameColumn).Value = "Geom not found"
+                                        ws.Cells(row, cXLS2FilenameColumn).Value = "Geom not found"
                                     End If
                                     ' Any filled row resets the blank-row count.
                                     rCountEmptyCells = 0
@@ -150,8 +150,7 @@ Partial Class ObjectProperties2_LTG
     Private Function getGeomFromDrawing() As List(Of ObjectProperties2_LTG)
         Dim OPLTGobjects As New List(Of ObjectProperties2_LTG)
 
-        Dim OPids As ObjectIdCollection = Nothing
-        OPids = OPCADTools.OPSelection_OPModule_Geom(TORTERIOAcConn.AcadDocEditor_Current, Me.OPModuleItem, False, "", TORTERIOMessaging.MsgTypes.DEBUG_UserInfo)
+        Dim OPids As ObjectIdCollection = OPCADTools.OPSelection_OPModule_Geom(TORTERIOAcConn.AcadDocEditor_Current, Me.OPModuleItem, False, "", TORTERIOMessaging.MsgTypes.DEBUG_UserInfo)
 
         If Not OPids Is Nothing AndAlso OPids.Count > 0 Then
             Dim t As Transaction = Nothing
@@ -167,7 +166,7 @@ Partial Class ObjectProperties2_LTG
                         If Not OPLTGitem Is Nothing Then
                             ' The layer is read here because getDataFromObject does not set
                             ' it.
-                            OPLTGitem.LayerName = DirectCast(t.GetObject(objid, OpenMode.ForRead), Entity).Layer.ToString
+                            OPLTGitem.LayerName = DirectCast(t.GetObject(objid, OpenMode.ForRead), Entity).Layer
                             OPLTGobjects.Add(OPLTGitem)
                         End If
                     End If
@@ -193,7 +192,6 @@ Partial Class ObjectProperties2_LTG
     ''' </summary>
     Private Function getGeomObjectsSorted(ByRef Lst As List(Of ObjectProperties2_LTG)) As SortedList(Of String, ObjectProperties2_LTG)
         Dim GeomSorted As New SortedList(Of String, ObjectProperties2_LTG)
-        Dim sAddNewToken As String = "-"
         For Each oitem As ObjectProperties2_LTG In Lst
             Dim SortKey As Integer = 1
             Dim keystring As String = oitem.SortKeyWithSize & Me.pSep & SortKey

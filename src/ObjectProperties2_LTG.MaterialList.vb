@@ -145,7 +145,7 @@ Partial Public Class ObjectProperties2_LTG
                     ' Wrapping both sides in semicolons makes this a whole-entry match. With
                     ' remarks "A;B" and "B", the test is whether ";A;B;" contains ";B;", so B is
                     ' not added a second time. A remark "AB" would still be appended.
-                    If (";" & ltgDrv1("POE_REMARK").ToString & ";").ToString.Contains(";" & ltgDrv2("POE_REMARK").ToString.Trim & ";") = False Then
+                    If (";" & ltgDrv1("POE_REMARK").ToString & ";").Contains(";" & ltgDrv2("POE_REMARK").ToString.Trim & ";") = False Then
                         ltgDrv1("POE_REMARK") = ltgDrv1("POE_REMARK").ToString & ";" & ltgDrv2("POE_REMARK").ToString.Trim
                     End If
 

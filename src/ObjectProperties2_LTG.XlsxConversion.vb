@@ -31,7 +31,7 @@ Partial Public Class ObjectProperties2_LTG
 
             For i As Integer = 1 To 42
 
-                Dim tmpValue As Object = CType(XlsSheet.Cells(HeaderRowIndex, i), ExcelRange).Value
+                Dim tmpValue As Object = XlsSheet.Cells(HeaderRowIndex, i).Value
                 Dim tmpPropName As String = ""
 
                 If tmpValue Is Nothing = False Then
@@ -39,7 +39,7 @@ Partial Public Class ObjectProperties2_LTG
 
                 Else
                     'check if it is 2 cells wide (vertical merged) and search in row-1
-                    tmpValue = CType(XlsSheet.Cells(HeaderRowIndex - 1, i), ExcelRange).Value
+                    tmpValue = XlsSheet.Cells(HeaderRowIndex - 1, i).Value
 
                     If tmpValue Is Nothing = False Then tmpPropName = tmpValue.ToString.Trim.ToUpper
 
@@ -56,7 +56,7 @@ Partial Public Class ObjectProperties2_LTG
                         Case "PID"
 
                             'get Cell Value from xlsx
-                            Dim newPID As String = CType(XlsSheet.Cells(CurrentRowIndex, i), ExcelRange).Text
+                            Dim newPID As String = XlsSheet.Cells(CurrentRowIndex, i).Text
 
                             ' Both sides are wrapped in slashes so that only whole entries match,
                             ' and the test ignores case. For example, with the cell "P12/P3" and
@@ -68,7 +68,7 @@ Partial Public Class ObjectProperties2_LTG
                                 If newPID <> "" Then newPID &= "/"
 
                                 newPID &= ValuePIDtring
-                                CType(XlsSheet.Cells(CurrentRowIndex, i), ExcelRange).Value = newPID
+                                XlsSheet.Cells(CurrentRowIndex, i).Value = newPID
 
                                 ' The loop stops only after a write. A PID column that already
                                 ' lists the value does not end the scan.
@@ -103,7 +103,7 @@ Partial Public Class ObjectProperties2_LTG
 
         For i As Integer = 1 To 48
 
-            Dim tmpValue As Object = CType(XlsSheet.Cells(HeaderRowIndex, i), ExcelRange).Value
+            Dim tmpValue As Object = XlsSheet.Cells(HeaderRowIndex, i).Value
             Dim tmpPropName As String = ""
 
             If tmpValue Is Nothing = False Then
@@ -111,7 +111,7 @@ Partial Public Class ObjectProperties2_LTG
 
             Else
                 'check if it is 2 cells wide (vertical merged) and search in row-1
-                tmpValue = CType(XlsSheet.Cells(HeaderRowIndex - 1, i), ExcelRange).Value
+                tmpValue = XlsSheet.Cells(HeaderRowIndex - 1, i).Value
 
                 If tmpValue Is Nothing = False Then tmpPropName = CStr(tmpValue).Trim.ToUpper
 
@@ -315,7 +315,7 @@ Partial Public Class ObjectProperties2_LTG
 
         Try
 
-            Dim valueObj As Object = CType(XLSSheet.Cells(RowIndex, ColIndex), ExcelRange).Value
+            Dim valueObj As Object = XLSSheet.Cells(RowIndex, ColIndex).Value
 
             If valueObj Is Nothing = False Then
 
@@ -324,7 +324,7 @@ Partial Public Class ObjectProperties2_LTG
                 ' Value.ToString is used, not the displayed Text. A number can therefore show a
                 ' comma decimal separator, and Val stops at a comma. Without the replacement
                 ' below, "1,5" would give 1.
-                valueString = CType(XLSSheet.Cells(RowIndex, ColIndex), ExcelRange).Value.ToString
+                valueString = XLSSheet.Cells(RowIndex, ColIndex).Value.ToString
 
                 Dim newValue As Object = Nothing
 
@@ -347,12 +347,12 @@ Partial Public Class ObjectProperties2_LTG
                             newValue = CInt(Val(valueString.Replace(",", ".")))
 
                         Case TmpProp.PropertyType.Equals(GetType(String))
-                            newValue = valueString.ToString
+                            newValue = valueString
 
                         Case Else
                             TORTERIOMessaging.MessageAdd2("Error updating dwg from xlsx, row/col: " & RowIndex.ToString & "/" & ColIndex.ToString & vbCrLf &
                                                          "Property '" & DestPropName & "' ... unknown type", Nothing, TORTERIOMessaging.MsgTypes.Warning, False, Nothing)
-                            newValue = valueString.ToString
+                            newValue = valueString
 
                     End Select
 
@@ -397,7 +397,7 @@ Partial Public Class ObjectProperties2_LTG
 
         If RetVal Then
             ' The displayed text is compared without trimming. Case is ignored, but " SIZE" fails.
-            RetVal = CType(XlsSheet.Cells(cXLSHeaderRow, 1), ExcelRange).Text.ToUpper = "SIZE"
+            RetVal = XlsSheet.Cells(cXLSHeaderRow, 1).Text.ToUpper = "SIZE"
             If RetVal = False Then TORTERIOMessaging.MessageAdd("XLSX-File is not a valid Line-List file (structure of the file does not meet the rules, Cell 10,1 <> 'SIZE'), function cancelled.",
                                                             "TORTERIO.TalriVan.ObjectProperties_LTG.testXlsStructure", Nothing, TORTERIOMessaging.MsgTypes.Error, False, Nothing)
         End If

@@ -108,7 +108,7 @@ Partial Public Class ObjectProperties2_LTG
             ' The fixed-width "00000.000" format keeps string order equal to numeric order only
             ' while the value stays between 0 and 99999.999. A getDNSort result above 10000 gives
             ' a negative value with a leading "-", which sorts out of place.
-            mySortKey &= pSep & Format(Val(mySize), "00000.000")
+            mySortKey &= pSep & Format(mySize, "00000.000")
 
             Return mySortKey
         End Get

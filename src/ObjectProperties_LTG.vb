@@ -86,7 +86,7 @@ Public Class ObjectProperties_LTG
             ' and 2" gives 5.08, written as "09994.920". The fixed width only holds while
             ' getDNSort stays below 10000.
             Dim sortedSize As Double = 10000 - getDNSort(Replace(POE_DN.ToUpper(), "X", "0"))
-            baseResult &= pSep & Format(Val(sortedSize), "00000.000")
+            baseResult &= pSep & Format(sortedSize, "00000.000")
 
             Return baseResult
         End Get
@@ -1445,7 +1445,7 @@ Public Class ObjectProperties_LTG
                         'Get Single Geom to Object
                         Dim LtgObj As ObjectProperties_LTG = DirectCast(ObjectPropertiesBase.getDataFromObject(geomOid, trAct, DummyGeom.OPModuleItem), ObjectProperties_LTG)
                         If LtgObj IsNot Nothing Then
-                            LtgObj.LayerName = DirectCast(trAct.GetObject(geomOid, OpenMode.ForRead), Entity).Layer.ToString()
+                            LtgObj.LayerName = DirectCast(trAct.GetObject(geomOid, OpenMode.ForRead), Entity).Layer
                             RES.Add(LtgObj)
                         End If
                     End If
