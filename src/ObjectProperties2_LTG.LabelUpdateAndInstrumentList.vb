@@ -31,8 +31,8 @@ Partial Public Class ObjectProperties2_LTG
       Dim XDataOPLabel As ResultBuffer = BlReference_OPLabel.XData
       Dim XDataFound_OPLabelV1 = False
       Dim XDataFound_OPLabelV2 = False
-      Dim XDataRebFB As New ResultBuffer
-      Dim XDataRebFB_OK = False
+      Dim XDataRebuilt As New ResultBuffer
+      Dim XDataRebuilt_OK = False
       ' Entries are collected only from the V1 app-name entry up to the next application's entry.
       ' The app-name entry is written under the V2 name, and the values after it are copied
       ' unchanged.
@@ -49,15 +49,15 @@ Partial Public Class ObjectProperties2_LTG
         XDataFound_OPLabelV1 = False
        End If
        If XDataFound_OPLabelV1 Then
-        XDataRebFB_OK = True
+        XDataRebuilt_OK = True
         If TVItem.TypeCode = 1001 Then
-         XDataRebFB.Add(New TypedValue(TVItem.TypeCode, "TORTERIO_ObjectProperties....TORTERIO.TalriVan.ObjectProperties2_LTG....OPLabel"))
+         XDataRebuilt.Add(New TypedValue(TVItem.TypeCode, "TORTERIO_ObjectProperties....TORTERIO.TalriVan.ObjectProperties2_LTG....OPLabel"))
         Else
-         XDataRebFB.Add(New TypedValue(TVItem.TypeCode, TVItem.Value))
+         XDataRebuilt.Add(New TypedValue(TVItem.TypeCode, TVItem.Value))
         End If
        End If
       Next
-      If XDataRebFB_OK AndAlso Not XDataFound_OPLabelV2 Then
+      If XDataRebuilt_OK AndAlso Not XDataFound_OPLabelV2 Then
        ' An app name must be registered in the RegAppTable before XData under that name can be
        ' assigned to an entity. The table is upgraded to write only when a record has to be
        ' added.
@@ -69,7 +69,7 @@ Partial Public Class ObjectProperties2_LTG
         AcadRegAppTable.Add(NewRegAppTableRecord)
         TrAct.AddNewlyCreatedDBObject(NewRegAppTableRecord, True)
        End If
-       BlReference_OPLabel.XData = XDataRebFB
+       BlReference_OPLabel.XData = XDataRebuilt
       End If
       Debug.Print("")
      End If
@@ -91,7 +91,7 @@ Partial Public Class ObjectProperties2_LTG
    Dim XlS As OfficeOpenXml.ExcelPackage = Nothing
    Dim SaveXlsData As Boolean = False
 
-   Dim AcadDoc As Database = TORTERIOAcConn.AcadDocDatabase_Current
+   Dim AcadDb As Database = TORTERIOAcConn.AcadDocDatabase_Current
    Dim AcTrans As Transaction = Nothing
 
    Try
@@ -99,12 +99,10 @@ Partial Public Class ObjectProperties2_LTG
     Dim XlSSheet As OfficeOpenXml.ExcelWorksheet = XlS.Workbook.Worksheets("InstrumentList")
 
     If testXls2Structure(XlSSheet) Then
-     Dim DwgName As String = AcadDoc.Filename
-
      If AcTrans Is Nothing Then AcTrans = TORTERIOAcConn.AcadDocDatabase_Current.TransactionManager.StartTransaction
      Dim SSet_ItemList As ObjectIdCollection = TORTERIOAcTools.getSelectionSet_ByDynamicBlockNames(TORTERIOAcConn.AcadDocEditor_Current, AcTrans, "POE_52_*", "*", True, False, "")
      If Not SSet_ItemList Is Nothing AndAlso SSet_ItemList.Count > 0 Then
-      Dim SortedList_LinelistData As New SortedList(Of String, SortedList(Of String, String))
+      Dim SortedList_ItemListData As New SortedList(Of String, SortedList(Of String, String))
       Dim Idx As Integer = 0
 
       For Each objID_Item As ObjectId In SSet_ItemList
@@ -139,7 +137,7 @@ Partial Public Class ObjectProperties2_LTG
           If Not String.IsNullOrWhiteSpace(BlRefHandlePipe) Then
            ' Only blocks whose handle attribute resolves to an LTG get a key. All other blocks
            ' are left out of the export.
-           tagLTG = Me.getLtgFromHandle(AcadDoc, AcTrans, SortedList_Attributes(cXLS2AttNameHandle))
+           tagLTG = Me.getLtgFromHandle(AcadDb, AcTrans, SortedList_Attributes(cXLS2AttNameHandle))
            If Not tagLTG Is Nothing Then
             Idx += 1
             UniqKey = Format(Idx, "0000000000")
@@ -153,11 +151,11 @@ Partial Public Class ObjectProperties2_LTG
         End If
 
         If Not SortedList_Attributes Is Nothing AndAlso SortedList_Attributes.Count > 0 AndAlso Not String.IsNullOrWhiteSpace(UniqKey) Then
-         If Not SortedList_LinelistData.ContainsKey(UniqKey) Then
+         If Not SortedList_ItemListData.ContainsKey(UniqKey) Then
           ' The "&h" prefix lets the import convert the text back with CType to Long as
           ' hexadecimal. For example, "&h2A3" reads back as 675.
           SortedList_Attributes.Add("BLREFHANDLE", "&h" & Hex(BlkRef_Item.Handle.Value))
-          SortedList_LinelistData.Add(UniqKey, SortedList_Attributes)
+          SortedList_ItemListData.Add(UniqKey, SortedList_Attributes)
          Else
           MessageAdd2("Multiple blocks with same key '" & UniqKey & "'", TORTERIOMessaging.MsgTypes.Err)
          End If
@@ -167,12 +165,12 @@ Partial Public Class ObjectProperties2_LTG
        End If
       Next
 
-      If SortedList_LinelistData.Count > 0 Then
+      If SortedList_ItemListData.Count > 0 Then
        ' Data rows start at cXLS2StartRow below header row cXLS2HeaderRow, the same rows the
        ' import scans and testXls2Structure checks.
        Dim RowNo_Ini As Integer = cXLS2StartRow
-       For Each kvp As KeyValuePair(Of String, SortedList(Of String, String)) In SortedList_LinelistData
-        updateXls2FromGeomInfo(AcadDoc, AcTrans, XlSSheet, cXLS2HeaderRow, RowNo_Ini, kvp)
+       For Each kvp As KeyValuePair(Of String, SortedList(Of String, String)) In SortedList_ItemListData
+        updateXls2FromGeomInfo(AcadDb, AcTrans, XlSSheet, cXLS2HeaderRow, RowNo_Ini, kvp)
         RowNo_Ini += 1
         ' The workbook is saved only if at least one row was written.
         SaveXlsData = True

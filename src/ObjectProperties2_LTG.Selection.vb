@@ -37,7 +37,7 @@ Partial Public Class ObjectProperties2_LTG
         ''' from getKey and are kept sorted by the SortedList.
         ''' </summary>
         Private Shared pselLtgProperties As SortedList(Of String, selectObjectsFromLtgProperties_PropItem) = Nothing
-        Private Const pKeySeperator As String = "|"
+        Private Const pKeySeparator As String = "|"
         Private Sub New(ByVal DN As String, LINE_ID As String, PIPE_CLASS As String, ObjID As Autodesk.AutoCAD.DatabaseServices.ObjectId)
             pPOE_DN = DN
             pPOE_LINE_ID = LINE_ID
@@ -148,7 +148,7 @@ Partial Public Class ObjectProperties2_LTG
         ''' group, e.g. (" 50", "l-1 ", "a1") gives "50|L-1|A1".
         ''' </summary>
         Friend Shared Function getKey(ByVal DN As String, LINE_ID As String, PIPE_CLASS As String) As String
-            Return DN.Trim.ToUpper & pKeySeperator & LINE_ID.Trim.ToUpper & pKeySeperator & PIPE_CLASS.Trim.ToUpper
+            Return DN.Trim.ToUpper & pKeySeparator & LINE_ID.Trim.ToUpper & pKeySeparator & PIPE_CLASS.Trim.ToUpper
         End Function
     End Class
 

@@ -25,9 +25,9 @@ Partial Public Class ObjectProperties2_LTG
 
         Dim RetVal As Boolean = True
 
-        Dim ValuePIDtring As String = OPItem.POE_PID.Trim
+        Dim ValuePIDString As String = OPItem.POE_PID.Trim
 
-        If ValuePIDtring <> "" Then
+        If ValuePIDString <> "" Then
 
             For i As Integer = 1 To 42
 
@@ -62,12 +62,12 @@ Partial Public Class ObjectProperties2_LTG
                             ' and the test ignores case. For example, with the cell "P12/P3" and
                             ' the PID "P1", "/P12/P3/" does not contain "/P1/", so the cell
                             ' becomes "P12/P3/P1".
-                            If Not ("/" & newPID.ToUpper & "/").Contains("/" & ValuePIDtring.ToUpper & "/") Then
+                            If Not ("/" & newPID.ToUpper & "/").Contains("/" & ValuePIDString.ToUpper & "/") Then
 
                                 ' An empty cell gets the PID with no leading slash.
                                 If newPID <> "" Then newPID &= "/"
 
-                                newPID &= ValuePIDtring
+                                newPID &= ValuePIDString
                                 XlsSheet.Cells(CurrentRowIndex, i).Value = newPID
 
                                 ' The loop stops only after a write. A PID column that already

@@ -1471,7 +1471,6 @@ Public Class ObjectProperties_LTG
     ''' </summary>
     Private Function getGeomObjectsSorted(ByRef Lst As List(Of ObjectProperties_LTG)) As SortedList(Of String, ObjectProperties_LTG)
         Dim res As New SortedList(Of String, ObjectProperties_LTG)
-        Dim maincharSep As String = "-"
 
         For Each geomObj As ObjectProperties_LTG In Lst
             Dim suffix As Integer = 1
@@ -2186,7 +2185,7 @@ Public Class ObjectProperties_LTG
         Private pPOE_LINE_ID As String
         Private pPOE_PIPE_CLASS As String
         Private pObjIDs As ObjectIdCollection = Nothing
-        Private Const pKeySeperator As String = "|"
+        Private Const pKeySeparator As String = "|"
 
         Private Shared pselLtgProperties As SortedList(Of String, selectObjectsFromLtgProperties_PropItem) = Nothing
 
@@ -2325,7 +2324,7 @@ Public Class ObjectProperties_LTG
         ''' "100|W-10-A-001|A1". The DN text must still be equal, so "100" and "DN100" do not match.
         ''' </summary>
         Friend Shared Function getKey(ByVal DN As String, ByVal LINE_ID As String, ByVal PIPE_CLASS As String) As String
-            Return DN.Trim.ToUpper & pKeySeperator & LINE_ID.Trim.ToUpper & pKeySeperator & PIPE_CLASS.Trim.ToUpper
+            Return DN.Trim.ToUpper & pKeySeparator & LINE_ID.Trim.ToUpper & pKeySeparator & PIPE_CLASS.Trim.ToUpper
         End Function
     End Class
 
