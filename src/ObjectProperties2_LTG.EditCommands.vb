@@ -278,7 +278,6 @@ Partial Public Class ObjectProperties2_LTG
                                     If tBlockRef IsNot Nothing AndAlso tBlockRef.AttributeCollection IsNot Nothing Then
 
                                         'First update all known propeties
-                                        Dim tChanged1stStep As Boolean = False
                                         ' Every browsable property is written to the attribute
                                         ' whose tag equals the property name in upper case. A
                                         ' Nothing value is written as an empty string, and
@@ -295,7 +294,6 @@ Partial Public Class ObjectProperties2_LTG
                                                 If tAttRef IsNot Nothing Then
                                                     If tAttRef.TextString <> tString Then
                                                         tAttRef.TextString = tString
-                                                        tChanged1stStep = True
                                                         tAttRef.Draw()
                                                         tChanged = True
                                                     End If

@@ -157,7 +157,7 @@ Partial Public Class ObjectProperties2_LTG
 
         If ok Then
 
-            Dim ok_Once As Boolean = False
+            Dim OverwriteExistingFiles As Boolean = False
             ' Builds one workbook per distinct line ID, in ascending order. Each row of this view
             ' comes from ltgDataTable, so the filter below always finds at least one row.
             Dim ltgDataView As New DataView(ltgDataTable.AsDataView.ToTable(True, {"POE_LINE_ID"}),
@@ -173,7 +173,7 @@ Partial Public Class ObjectProperties2_LTG
 
                 ' The header data comes from the first row after sorting, which is the largest DN1
                 ' of the first pipe class of this line.
-                Dim xlsxFile As ExcelPackage = createMtoXlsxFile(XlsxTemplateFile, XlsxDestPath, XlsxMtoDetails, lineDataView(0), ok_Once)
+                Dim xlsxFile As ExcelPackage = createMtoXlsxFile(XlsxTemplateFile, XlsxDestPath, XlsxMtoDetails, lineDataView(0), OverwriteExistingFiles)
 
                 If Not (xlsxFile Is Nothing) Then
 

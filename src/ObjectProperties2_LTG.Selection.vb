@@ -155,4 +155,3 @@ Partial Public Class ObjectProperties2_LTG
     'End of Class ObjectProperties2_LTG
 End Class
 
-'End of Namespace

@@ -405,7 +405,7 @@ Public Class ObjectProperties_LTG
                                                 ' fillMtoXlsxDataRow strips when the row is written.
                                                 ' SUMCOUNT is read through Val("0" & text), so
                                                 ' DBNull or empty text counts as 0.
-                                                If Not (";" & RowPrev("POE_REMARK").ToString() & ";").ToString().Contains(";" & RowCurr("POE_REMARK").ToString().Trim() & ";") Then
+                                                If Not (";" & RowPrev("POE_REMARK").ToString() & ";").Contains(";" & RowCurr("POE_REMARK").ToString().Trim() & ";") Then
                                                     RowPrev("POE_REMARK") = RowPrev("POE_REMARK").ToString() & ";" & RowCurr("POE_REMARK").ToString().Trim()
                                                 End If
                                                 'rowCurr löschen
@@ -424,7 +424,7 @@ Public Class ObjectProperties_LTG
 
         'Einen XLS pro LineID erzeugen
         If myOK Then
-            Dim blnFileRemoved As Boolean = False
+            Dim blnOverwriteFiles As Boolean = False
 
             ' One workbook is written per distinct line ID, in ascending ID order.
             Dim DTView As DataView = New DataView(LtgDT.AsDataView.ToTable(True, {"POE_LINE_ID"}), "", "POE_LINE_ID", DataViewRowState.CurrentRows)
@@ -439,7 +439,7 @@ Public Class ObjectProperties_LTG
                 LineLTGView.Sort = "POE_PIPE_CLASS asc, POE_DN1SORT DESC,POE_DN2SORT DESC"
 
                 'Create XLSX-File
-                Dim XlsxPackage As ExcelPackage = createMtoXlsxFile(XlsxTempl, DestDir, MtoHeaderDetails, LineLTGView(0), blnFileRemoved)
+                Dim XlsxPackage As ExcelPackage = createMtoXlsxFile(XlsxTempl, DestDir, MtoHeaderDetails, LineLTGView(0), blnOverwriteFiles)
                 If XlsxPackage IsNot Nothing Then
                     'Fill mto-Data into ExcleFile Header
                     Dim XlsxWorkSheet As ExcelWorksheet
@@ -1087,7 +1087,7 @@ Public Class ObjectProperties_LTG
             End While
 
             'Write Remark to Cell
-            XlsxSheet.Cells(CurrentRow, cXLSHeaderRow).Value = RowRemark.Trim
+            XlsxSheet.Cells(CurrentRow, 10).Value = RowRemark.Trim
 
             'fixes Ausfallen Row-Height
             XlsxSheet.Row(CurrentRow).Height = RowHeight
@@ -1140,8 +1140,8 @@ Public Class ObjectProperties_LTG
             {"Ü", "UE"}
         }
 
-        For Charcout As Integer = 1 To FileName.Length
-            Dim SingleChar As Char = CChar(Mid(FileName, Charcout, 1))
+        For CharCount As Integer = 1 To FileName.Length
+            Dim SingleChar As Char = CChar(Mid(FileName, CharCount, 1))
             If ValidChars.Contains(CStr(SingleChar)) Then
                 retVal &= CStr(SingleChar)
             ElseIf SpChars.ContainsKey(CStr(SingleChar)) Then
@@ -1348,10 +1348,10 @@ Public Class ObjectProperties_LTG
                                 Else
                                     NoneBreakRow += 1
                                     ' The import ends after 11 blank rows in a row, because
-                                    ' NoneBreakRow must exceed cXLSHeaderRow (10). Each row with
+                                    ' NoneBreakRow must exceed 10. Each row with
                                     ' an ID in column 2 resets the counter, so short gaps in the
                                     ' list are passed over.
-                                    If NoneBreakRow > cXLSHeaderRow Then
+                                    If NoneBreakRow > 10 Then
                                         Exit While
                                     End If
                                 End If
@@ -1433,8 +1433,7 @@ Public Class ObjectProperties_LTG
         ' DummyGeom is used only to get the module item for the selection and the data read.
         Dim DummyGeom As New ObjectProperties_LTG
 
-        Dim geomOIDs As ObjectIdCollection = Nothing
-        geomOIDs = OPCADTools.OPSelection_OPModule_Geom(AcadDocEditor_Current, DummyGeom.OPModuleItem, False, "")
+        Dim geomOIDs As ObjectIdCollection = OPCADTools.OPSelection_OPModule_Geom(AcadDocEditor_Current, DummyGeom.OPModuleItem, False, "")
         If geomOIDs IsNot Nothing AndAlso geomOIDs.Count > 0 Then
             Dim trAct As Transaction = Nothing
             Dim acdb As Database = geomOIDs(0).Database
@@ -2005,8 +2004,7 @@ Public Class ObjectProperties_LTG
 
                     If LtgObj IsNot Nothing AndAlso TypeOf LtgObj Is ObjectProperties_LTG Then
                         Dim BlRef As BlockReference
-                        Dim allObjectsWritten As Boolean = False
-                        Dim blNeedsUpdate As Boolean
+                        Dim anyAttributeWritten As Boolean = False
 
                         While True
                             Dim selSet As SelectionSet = getSelectionSet_ByObjectType(AcadDocED, "INSERT", "*", True, True, "Select Blocks to update Attributes: ")
@@ -2022,8 +2020,6 @@ Public Class ObjectProperties_LTG
                                     If BlRef IsNot Nothing AndAlso BlRef.AttributeCollection IsNot Nothing Then
 
                                         'Get all Properties and their data
-                                        blNeedsUpdate = False
-
                                         For Each xProp As System.ComponentModel.PropertyDescriptor In System.ComponentModel.TypeDescriptor.GetProperties(LtgObj)
                                             If OPCADTools.isBrowsable(xProp) Then
                                                 ' Each property that passes OPCADTools.isBrowsable
@@ -2039,9 +2035,8 @@ Public Class ObjectProperties_LTG
                                                     ' they differ.
                                                     If currAtt.TextString <> LstVal Then
                                                         currAtt.TextString = LstVal
-                                                        blNeedsUpdate = True
                                                         currAtt.Draw()
-                                                        allObjectsWritten = True
+                                                        anyAttributeWritten = True
                                                     End If
                                                 End If
                                             End If
@@ -2049,7 +2044,7 @@ Public Class ObjectProperties_LTG
 
                                     End If
                                 Next
-                                If allObjectsWritten Then
+                                If anyAttributeWritten Then
                                     trAct.Commit()
                                 Else
                                     AcSendMessage("Selected Blocks do not contain Attributes.", True, False, True)
@@ -2102,17 +2097,17 @@ Public Class ObjectProperties_LTG
             Dim objIDCollOPGEOMs As ObjectIdCollection = Nothing
             ' If objects are already selected, they become the seeds. Otherwise a single pipe is
             ' asked for.
-            Dim pnrOPGEOM As PromptSelectionResult = AcadDocED.SelectImplied()
-            If pnrOPGEOM IsNot Nothing AndAlso pnrOPGEOM.Status = PromptStatus.OK AndAlso pnrOPGEOM.Value.Count > 0 Then
+            Dim psrOPGEOM As PromptSelectionResult = AcadDocED.SelectImplied()
+            If psrOPGEOM IsNot Nothing AndAlso psrOPGEOM.Status = PromptStatus.OK AndAlso psrOPGEOM.Value.Count > 0 Then
                 'one or more objects selected
-                objIDCollOPGEOMs = New ObjectIdCollection(pnrOPGEOM.Value.GetObjectIds)
+                objIDCollOPGEOMs = New ObjectIdCollection(psrOPGEOM.Value.GetObjectIds)
             Else
                 'No object selected, get 1 object to be used as mask
-                Dim pneOPGEOM As PromptEntityResult = OPCADTools.OPSelectSingle_OPModule(AcadDocED, Me.OPModuleItem, "Select a pipe/line: ",
+                Dim perOPGEOM As PromptEntityResult = OPCADTools.OPSelectSingle_OPModule(AcadDocED, Me.OPModuleItem, "Select a pipe/line: ",
                                                                             "This was not a valid pipe/line.", TORTERIOTools.TORTERIOMessaging.MsgTypes.fEvents)
-                If pneOPGEOM IsNot Nothing AndAlso pneOPGEOM.Status = PromptStatus.OK AndAlso pneOPGEOM.ObjectId.IsValid Then
+                If perOPGEOM IsNot Nothing AndAlso perOPGEOM.Status = PromptStatus.OK AndAlso perOPGEOM.ObjectId.IsValid Then
                     objIDCollOPGEOMs = New ObjectIdCollection
-                    objIDCollOPGEOMs.Add(pneOPGEOM.ObjectId)
+                    objIDCollOPGEOMs.Add(perOPGEOM.ObjectId)
                 Else
                     AcSendMessage("No valid pipe/line selected, function cancelled.", True, False, True)
                 End If
